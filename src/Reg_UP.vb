@@ -7,7 +7,7 @@ Module Reg_UP
         Dim msg = ""
         Dim msgRes = 0
         Dim Silent = 0
-        Dim Exit0 = 0
+        Dim English = 0
 
         Dim Index As Integer
         Try
@@ -24,20 +24,20 @@ Module Reg_UP
                     Silent = 1
                 End If
                 If (args(Index).ToLower() = "-e") Then
-                    Exit0 = 1
+                    English = 1
                 End If
             Next
         Catch e As Exception
             ' If the arguments cannot be read, English messages are shown.
-            Exit0 = 1
+            English = 1
             GoTo ERROR1
         End Try
 
         Try
             If (Silent = 0) Then
-                ' Choose is 1-based: Exit0 of 0 picks the Japanese text, and 1 (set by -e) picks
+                ' Choose is 1-based: English of 0 picks the Japanese text, and 1 (set by -e) picks
                 ' the English text.
-                msg = Choose(Exit0 + 1, _
+                msg = Choose(English + 1, _
                              "更新プログラムを" & vbCrLf & _
                              "実行してもよろしいですか？", _
                              "Is it OK to update?")
@@ -75,7 +75,7 @@ NEXT1:
 
 ERROR1:
         If (Silent = 0) Then
-            msg = Choose(Exit0 + 1, "更新に失敗しました。", "The update was incomplete.")
+            msg = Choose(English + 1, "更新に失敗しました。", "The update was incomplete.")
             Call MsgBox(msg, MsgBoxStyle.Information, "Update")
 
         End If
@@ -86,7 +86,7 @@ ERROR1:
 
 NEXT2:
         If (Silent = 0) Then
-            msg = Choose(Exit0 + 1, "更新が完了しました。" & vbCrLf & "PCを再起動してください。", "The update was complete." & vbCrLf & "Please reboot the PC.")
+            msg = Choose(English + 1, "更新が完了しました。" & vbCrLf & "PCを再起動してください。", "The update was complete." & vbCrLf & "Please reboot the PC.")
             Call MsgBox(msg, MsgBoxStyle.Information, "Update")
         End If
 
